@@ -31,7 +31,7 @@ Public Class Documents
         End Get
     End Property
 
-    Default Public ReadOnly Property Document(ByVal Doc_id As String) As Document
+    Public ReadOnly Property Document(ByVal Doc_id As String) As Document
         Get
             Document = Item(Doc_id)
         End Get
@@ -44,7 +44,7 @@ Public Class Documents
         End Get
     End Property
 
-    Public Overloads ReadOnly Property Item(ByVal Doc_id As String) As Document
+    Default Public Overloads ReadOnly Property Item(ByVal Doc_id As String) As Document
         Get
             If Not (mvarDocument Is Nothing) Then
                 mvarDocument.Close()

@@ -15,10 +15,10 @@ Public Class Licence
             mvarLicence = value
         End Set
     End Property
-    Public ReadOnly Property a() As Integer
+    Public ReadOnly Property MaxUsers() As Integer
         'used when retrieving value of a property, on the right side of an assignment.
         Get
-            a = mLicence
+            MaxUsers = mLicence
         End Get
     End Property
     Public ReadOnly Property Owner() As String

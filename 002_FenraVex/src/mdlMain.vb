@@ -158,7 +158,7 @@ Module mdlMain
         Return ""
     End Function
 
-    Public Function get_UID() As String
+    Public Function UID() As String
         ' Format N gives 32 hex digits with no hyphens.
         Return System.Guid.NewGuid().ToString("N")
     End Function
