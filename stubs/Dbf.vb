@@ -192,7 +192,7 @@ Namespace ADODB
                     WriteBigEndian(Memo, 1)
                     WriteBigEndian(Memo, text.Length)
                     Memo.Write(Latin1.GetBytes(text), 0, text.Length)
-                    Memo.SetLength((Memo.Length + BlockSize - 1) \ BlockSize * BlockSize)
+                    Memo.SetLength(((Memo.Length + BlockSize - 1) \ BlockSize) * BlockSize)
                     Memo.Position = Memo.Length
                     Return block.ToString().PadLeft(Field.Length)
                 Case Else

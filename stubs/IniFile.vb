@@ -48,7 +48,7 @@ Namespace IniFile
         End Sub
 
         Public Sub Save(ByVal FileName As String)
-            mParser.WriteFile(FileName, mData)
+            mParser.WriteFile(FileName, mData, New Text.UTF8Encoding(False))
         End Sub
     End Class
 End Namespace
