@@ -319,7 +319,7 @@ Public Class SecurityManager
             Dec_pwd = Trim(Crip.Bytes2String(Crip.TransformBuffer(Crip.String2Bytes(Password), 10)))
             Dim expire As Date
             Crip.Reset()
-            Crip.SetKeyPair(Crip.String2Bytes("Open Sesames"), Crip.String2Bytes(Key.Substring(12)))
+            Crip.SetKeyPair(Crip.String2Bytes("PLACEHOLDER1"), Crip.String2Bytes(Key.Substring(12)))
             If expireIndays = "0" Then
                 expire = Date.Now
                 expire = expire.AddYears(100)
@@ -408,7 +408,7 @@ Public Class SecurityManager
             If rstGroups.EOF Then
                 'NOT FOUND, SO ADD IT**************************************************************
                 objCrypter.Reset()
-                objCrypter.SetKeyPair(objCrypter.String2Bytes("I can do thi"), objCrypter.String2Bytes(group_name))
+                objCrypter.SetKeyPair(objCrypter.String2Bytes("PLACEHOLDER2"), objCrypter.String2Bytes(group_name))
                 save_rights = objCrypter.Bytes2String(objCrypter.TransformBuffer(objCrypter.String2Bytes(rights), rights.Length))
 
                 objCrypter.Reset()

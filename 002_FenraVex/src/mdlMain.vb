@@ -123,6 +123,7 @@ Module mdlMain
             Dim Rs As New ADODB.Recordset
             ' Option 2 is adCmdTable, so AUDIT is opened by table name.
             Rs.Open("AUDIT", DB, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic, 2)
+            Rs.AddNew()
             Rs.Fields("usr_id").Value = Usr_id
             Rs.Fields("usr_nm").Value = Usr_nm
             Rs.Fields("createdate").Value = DateTime.Now
