@@ -135,7 +135,7 @@ Namespace ADODB
             Dim headerLength = 32 + 32 * Fields.Count + 1
             Dim header(31) As Byte
             header(0) = If(hasMemo, CByte(&HF5), CByte(3))
-            header(1) = CByte(Date.Today.Year Mod 100)
+            header(1) = CByte(Date.Today.Year - 1900)
             header(2) = CByte(Date.Today.Month)
             header(3) = CByte(Date.Today.Day)
             BitConverter.GetBytes(Records.Count).CopyTo(header, 4)
