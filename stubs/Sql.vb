@@ -216,6 +216,11 @@ Namespace ADODB
         End Function
 
         Private Function Comparison(ByVal Table As DbfTable) As Func(Of DbfRecord, Boolean)
+            If Accept("(") Then
+                Dim grouped = Condition(Table)
+                Expect(")")
+                Return grouped
+            End If
             Dim left = Operand(Table)
             Dim op = Take().ToUpperInvariant()
             If op = "IN" Then

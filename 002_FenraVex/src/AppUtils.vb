@@ -134,15 +134,15 @@ Public Class SystemUtil
     End Function
     Private Function CreateNewGlobalUniqueId(ByVal SiteId As String) As String
         Dim date_time As Date
-        Dim time_sec As System.Int64
+        ' The last time given, kept between calls so that ids made within one millisecond differ.
+        Static time_sec As System.Int64
         Dim cur_time As System.Int64
         date_time = System.DateTime.Now
-        time_sec = 0
         cur_time = date_time.Hour * 3600000 + date_time.Minute * 60000 + date_time.Second * 1000 + date_time.Millisecond
         If (cur_time > time_sec) Then
             time_sec = cur_time
         Else
-            time_sec = 1
+            time_sec = time_sec + 1
             cur_time = time_sec
         End If
         Return String.Format("{0,8}", SiteId) & String.Format("{0:0000}", date_time.Year) & String.Format("{0:00}", date_time.Month) & String.Format("{0:00}", date_time.Day) & String.Format("{0:00000000}", cur_time)
@@ -277,6 +277,7 @@ Public Class User
                 crp = Nothing
                 System.GC.Collect()
             End If
+            rs.Close()
             Return True
         Catch ex As Exception
             Debug.Write(ex.ToString)

@@ -109,6 +109,7 @@ Public Class Folders
                 rs.Fields("org_ste_nm").Value = ""
 
                 rs.Update()
+                rs.Close()
                 mvar_Col.Add(Folder)
                 'return the object created
                 Return Me.Item(Folder.Fld_id)
@@ -161,6 +162,7 @@ Public Class Folders
         Try
             Dim rs As New Recordset
             rs.Open("AUDIT", Application.DB_Connection, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic, CommandTypeEnum.adCmdTable)
+            rs.AddNew()
             rs.Fields("usr_id").Value = Application.SecurityManager.User.Usr_id
             rs.Fields("usr_nm").Value = Application.SecurityManager.User.Usr_nm
             rs.Fields("createdate").Value = Date.Now
@@ -170,6 +172,7 @@ Public Class Folders
             rs.Fields("doc_id").Value = ""
             rs.Fields("ste_id").Value = Application.SecurityManager.User.Ste_id
             rs.Update()
+            rs.Close()
         Catch ex As Exception
             Debug.Write(ex.ToString)
 
@@ -237,6 +240,8 @@ Public Class Folders
 
                     End If
                     If strSQL = "" Then Exit Sub
+                    ' The filters below apply to every folder that the rights allow.
+                    strSQL = "(" & strSQL & ")"
 
 
                 End If
@@ -341,7 +346,7 @@ Public Class Folders
                 F.Createtime = StrNull(rs.Fields("Createtime").Value)
                 F.Changedate = StrDate(rs.Fields("Changedate").Value)
                 F.Changetime = StrNull(rs.Fields("Changetime").Value)
-                F.Descript = Trim(rs.Fields("Descript").Value)
+                F.Descript = StrNull(rs.Fields("Descript").Value)
                 F.Inactive = Trim(rs.Fields("Inactive").Value)
                 F.Src_ste_id = StrNull(rs.Fields("Src_ste_id").Value)
                 F.Src_ste_nm = StrNull(rs.Fields("Src_ste_nm").Value)

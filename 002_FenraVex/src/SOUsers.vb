@@ -64,6 +64,7 @@ Public Class SOUsers
             mvar_Col.Add(User)
             rstUsers.MoveNext()
         Loop
+        rstUsers.Close()
         rstUsers = Nothing
         Crip = Nothing
         GC.Collect()

@@ -30,7 +30,7 @@ Public Class SecurityManager
         Dim pwdout As String
         pwdout = ""
         parts = pwd.Split(New [Char]() {" "c})
-        If parts.Length > 1 Then pwdout = parts(0)
+        pwdout = parts(0)
         Return pwdout
     End Function
 
@@ -177,6 +177,7 @@ Public Class SecurityManager
                                 mvarUser = User
                             Else
                                 Crip = Nothing
+                                rec.Close()
                                 rec = Nothing
                                 GC.Collect()
                                 Diagnostics.Debug.Write("User expire")
@@ -186,17 +187,20 @@ Public Class SecurityManager
 
 
                             Crip = Nothing
+                            rec.Close()
                             rec = Nothing
                             GC.Collect()
 
                             Return LoginStatus.Success
                         Else
+                            rec.Close()
                             Return LoginStatus.WrongPassword
                         End If
 
                     End If
                     rec.MoveNext()
                 Loop
+                rec.Close()
                 rec = Nothing
                 Crip = Nothing
                 GC.Collect()
@@ -265,6 +269,7 @@ Public Class SecurityManager
                             User.Usr_nm = StrNull(recUsers.Fields("FULL_NAME").Value)
                             User.Rights(Security)
                             Crip = Nothing
+                            recUsers.Close()
                             GC.Collect()
                             If User.Expire > Date.Today Then Return User
                             Diagnostics.Debug.Write("User expire")
@@ -273,6 +278,7 @@ Public Class SecurityManager
                     End If
                     recUsers.MoveNext()
                 Loop
+                recUsers.Close()
                 recUsers = Nothing
                 Crip = Nothing
                 GC.Collect()

@@ -134,6 +134,7 @@ Module mdlMain
             Rs.Fields("doc_id").Value = doc_id
             Rs.Fields("ste_id").Value = Ste_id
             Rs.Update()
+            Rs.Close()
         Catch ex As Exception
             Debug.Write(ex.ToString)
         End Try

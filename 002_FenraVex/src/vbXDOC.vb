@@ -176,6 +176,7 @@ Public Class Document
             rs.Fields("Templateid").Value = Me.Template_id
             ' Only the row already found is changed; no new row is added here.
             rs.Update()
+            rs.Close()
         Catch exc As Exception
             Debug.Print(exc.ToString)
         End Try

@@ -19,6 +19,17 @@ Public Class FolderTests
     End Sub
 
     <Fact>
+    Public Sub FilterNarrowsEveryFolderThatTheRightsAllow()
+        Using site As New Site
+            site.Insert("folder", "fld_id", Site.NewId(), "descript", "Own", "datagroup", "SITE0001")
+            site.Insert("folder", "fld_id", Site.NewId(), "descript", "Far", "datagroup", "OTHER")
+            site.LoginWith("VIEWDATAGROUP", "VIEWALLREMOTE")
+            site.Manager.Folders.Filter = New FldFilter With {.Description = "far"}
+            Assert.Equal({"Far"}, site.FolderNames())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub FilterNarrowsTheListAndSortByOrdersIt()
         Using site As New Site
             Dim smith = Site.NewId()
@@ -60,6 +71,8 @@ Public Class FolderTests
             Assert.Equal({added.Fld_id}, site.Column("select * from folder where descript='Smith, John'", "fld_id"))
             Assert.True(IO.Directory.Exists(IO.Path.Combine(site.Root, "documents", added.Location)))
             Assert.Equal({"SITE0001"}, site.Column("select * from folder", "datagroup"))
+            Dim utility = site.Manager.SystemUtility
+            Assert.Equal(100, Enumerable.Range(0, 100).Select(Function(i) utility.GetGlobalID()).Distinct().Count())
 
             site.LoginWith("VIEWALLFOLDER")
             Assert.Null(site.Manager.Folders.Add(New Folder(site.Manager.Folders) With {.Descript = "Refused"}))

@@ -101,6 +101,10 @@ Public Class SecurityTests
             Assert.False(security.User.HasRight("CREATEFOLDER"))
             Assert.Equal(Date.Today.AddDays(5), security.User.Expire)
             Assert.Equal(SecurityManager.LoginStatus.WrongPassword, security.Login("webber", "pw"))
+            ' A password that fills its column is kept whole, and an empty one doesn't match it.
+            Assert.True(security.CreateWebUser("full@example.com", "full", "abcdefghij", 5))
+            Assert.Equal(SecurityManager.LoginStatus.WrongPassword, security.Login("full", "", "WWW"))
+            Assert.Equal(SecurityManager.LoginStatus.Success, security.Login("full", "abcdefghij", "WWW"))
         End Using
     End Sub
 
