@@ -62,11 +62,11 @@ Public Class Form1
     End Function
 
     Private Function UpgradeXDOCWithLocationAsChar15() As Boolean
+        Dim objConn As ADODB.Connection = Nothing
         Try
             ' Exclusive=yes opens the tables exclusively and Deleted=Yes hides records marked
             ' deleted.
             Dim sDBPath As String = "Driver={Microsoft Visual FoxPro Driver};UID=;PWD=;SourceDB=" & databasePath & ";SourceType=DBF;Exclusive=yes;BackgroundFetch=Yes;Collate=Machine;Null=No;Deleted=Yes;"
-            Dim objConn As ADODB.Connection = Nothing
 
             If objConn Is Nothing Then
                 objConn = New ADODB.Connection
@@ -105,14 +105,17 @@ Public Class Form1
             Return UpdateTableVersion("xdoc", 12)
         Catch ex As Exception
             MessageBox.Show(GetErroMessage(ex))
+        Finally
+            ' State 1 is adStateOpen: the exclusive connection is closed on success and on error.
+            If objConn IsNot Nothing AndAlso objConn.State = 1 Then objConn.Close()
         End Try
         Return False
     End Function
 
     Private Function UpgradeXUSERWithPasswordAsChar35() As Boolean
+        Dim objConn As ADODB.Connection = Nothing
         Try
             Dim sDBPath As String = "Driver={Microsoft Visual FoxPro Driver};UID=;PWD=;SourceDB=" & databasePath & ";SourceType=DBF;Exclusive=yes;BackgroundFetch=Yes;Collate=Machine;Null=No;Deleted=Yes;"
-            Dim objConn As ADODB.Connection = Nothing
 
             If objConn Is Nothing Then
                 objConn = New ADODB.Connection
@@ -133,6 +136,9 @@ Public Class Form1
             Return UpdateTableVersion("xuser", 4)
         Catch ex As Exception
             MessageBox.Show(GetErroMessage(ex))
+        Finally
+            ' State 1 is adStateOpen: the exclusive connection is closed on success and on error.
+            If objConn IsNot Nothing AndAlso objConn.State = 1 Then objConn.Close()
         End Try
         Return False
     End Function
