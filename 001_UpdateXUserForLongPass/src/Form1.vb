@@ -61,16 +61,16 @@ Public Class Form1
         Return msg
     End Function
 
-    Private Function UpgradeXDOCWithLocationAsChar15() As Boolean
+    Private Function UpgradeXDOCWithLocationAsChar25() As Boolean
         Dim objConn As ADODB.Connection = Nothing
         Try
             ' Exclusive=yes opens the tables exclusively and Deleted=Yes hides records marked
             ' deleted.
-            Dim sDBPath As String = "Driver={Microsoft Visual FoxPro Driver};UID=;PWD=;SourceDB=" & databasePath & ";SourceType=DBF;Exclusive=yes;BackgroundFetch=Yes;Collate=Machine;Null=No;Deleted=Yes;"
+            Dim sConnString As String = "Driver={Microsoft Visual FoxPro Driver};UID=;PWD=;SourceDB=" & databasePath & ";SourceType=DBF;Exclusive=yes;BackgroundFetch=Yes;Collate=Machine;Null=No;Deleted=Yes;"
 
             If objConn Is Nothing Then
                 objConn = New ADODB.Connection
-                objConn.Open(sDBPath)
+                objConn.Open(sConnString)
             End If
 
             'Set exclusive mode on xdoc
@@ -115,11 +115,11 @@ Public Class Form1
     Private Function UpgradeXUSERWithPasswordAsChar35() As Boolean
         Dim objConn As ADODB.Connection = Nothing
         Try
-            Dim sDBPath As String = "Driver={Microsoft Visual FoxPro Driver};UID=;PWD=;SourceDB=" & databasePath & ";SourceType=DBF;Exclusive=yes;BackgroundFetch=Yes;Collate=Machine;Null=No;Deleted=Yes;"
+            Dim sConnString As String = "Driver={Microsoft Visual FoxPro Driver};UID=;PWD=;SourceDB=" & databasePath & ";SourceType=DBF;Exclusive=yes;BackgroundFetch=Yes;Collate=Machine;Null=No;Deleted=Yes;"
 
             If objConn Is Nothing Then
                 objConn = New ADODB.Connection
-                objConn.Open(sDBPath)
+                objConn.Open(sConnString)
             End If
 
             'Set exclusive mode on xuser
@@ -186,20 +186,19 @@ Public Class Form1
     Private Function GetSOCurrentVersion() As Integer
         Try
             SetLabel("Getting Second Opinion version info")
-            Dim versionPath = versionINIPath
 
-            Dim versionIniFile = New IniFile.IniFile(versionPath, False)
-            Dim tableVersion As Integer = -1
+            Dim versionIniFile = New IniFile.IniFile(versionINIPath, False)
+            Dim currentVersion As Integer = -1
 
             For Each key In versionIniFile.GetKeys("VersionInfo")
                 Select Case LCase(key.Name)
                     Case "currentversion"
-                        tableVersion = key.value
+                        currentVersion = key.value
                 End Select
             Next
 
             ' Returns -1 when the VersionInfo/currentversion key is absent.
-            Return tableVersion
+            Return currentVersion
         Catch ex As Exception
             MessageBox.Show(ex.Message)
         End Try
@@ -211,11 +210,10 @@ Public Class Form1
             ' Only 156 is raised to 157; any other version leaves the file unchanged.
             If version = 156 Then
                 SetLabel("Updating Second Opinion version info")
-                Dim versionPath = versionINIPath
 
-                Dim versionIniFile = New IniFile.IniFile(versionPath, False)
+                Dim versionIniFile = New IniFile.IniFile(versionINIPath, False)
                 versionIniFile.SaveValue("CurrentVersion", "VersionInfo", "157")
-                versionIniFile.Save(versionPath)
+                versionIniFile.Save(versionINIPath)
             End If
         Catch ex As Exception
             MessageBox.Show(ex.Message)
@@ -258,12 +256,12 @@ Public Class Form1
             UpgradeXUSERWithPasswordAsChar35()
         End If
         If IsVersion("xdoc", 8) Then
-            UpgradeXDOCWithLocationAsChar15()
+            UpgradeXDOCWithLocationAsChar25()
         End If
         ' Program files are copied and the product version raised only after both tables report
         ' their new versions and the product is still at 156, so a rerun after a partial failure
         ' picks up where it stopped.
-        If IsVersion("xuser", 4) And IsVersion("xdoc", 12) And GetSOCurrentVersion = "156" Then
+        If IsVersion("xuser", 4) And IsVersion("xdoc", 12) And GetSOCurrentVersion() = 156 Then
             Try
                 ' Overwrite is on so the installed files are replaced.
                 File.Copy(Path.Combine(currentRunningDir, "manager.exe"), Path.Combine(progPath, "manager.exe"), True)
