@@ -150,8 +150,8 @@ Public Class SystemUtil
     Public Function CreateVisibleId() As String
         Dim id, tm As String
         tm = Date.Now.Ticks.ToString("000000")
-        id = "0123456789ABCDEFGHIJKLMNOPQRSTUVWXYZ".Substring(Date.Now.Month, 1) _
-            & "0123456789ABCDEFGHIJKLMNOPQRSTUVWXYZ".Substring(Date.Now.Day, 1) _
+        id = CompNum.Substring(Date.Now.Month, 1) _
+            & CompNum.Substring(Date.Now.Day, 1) _
             & tm.Substring(tm.Length - 6, 6)
         Return id
     End Function

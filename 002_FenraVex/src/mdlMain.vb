@@ -81,11 +81,9 @@ Module mdlMain
     ''' </summary>
     Public Function GetIniSetting(ByRef Section As String, ByRef Key As String, ByRef FileName As String, ByRef DefValue As String) As String
         Try
-            Dim value As String
             Dim Updater As New IniFile.IniFile(FileName, True)
             If Not Updater Is Nothing Then
-                value = Updater.GetValue(Key, Section, DefValue)
-                Return value
+                Return Updater.GetValue(Key, Section, DefValue)
             Else
                 Return DefValue
             End If
@@ -121,8 +119,7 @@ Module mdlMain
                         ByVal Ste_id As String, Optional ByVal fld_id As String = "", Optional ByVal doc_id As String = "")
         Try
             Dim Rs As New ADODB.Recordset
-            ' Option 2 is adCmdTable, so AUDIT is opened by table name.
-            Rs.Open("AUDIT", DB, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic, 2)
+            Rs.Open("AUDIT", DB, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic, ADODB.CommandTypeEnum.adCmdTable)
             Rs.AddNew()
             Rs.Fields("usr_id").Value = Usr_id
             Rs.Fields("usr_nm").Value = Usr_nm
