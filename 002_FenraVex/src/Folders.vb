@@ -192,8 +192,6 @@ Public Class Folders
         Dim rs As Recordset
         Dim strSQL As String = ""
 
-        Dim SqlString As String = ""
-
         Try
             mvar_Col.Clear()
             If Application.SecurityManager.User Is Nothing Then Exit Sub
@@ -205,7 +203,6 @@ Public Class Folders
             If Application.XLink = "" Then
                 'Search menu
 
-                SqlString = "select * from folder"
                 'Select all with no rights
                 If Application.SecurityManager.User.HasRight("VIEWALLFOLDER") Then
 
@@ -256,12 +253,12 @@ Public Class Folders
                     If Filter.InActive Then
                         If strSQL <> "" Then strSQL = strSQL & " and "
                         strSQL = strSQL & "Inactive = ?"
-                        Cmd.Parameters.Append(Cmd.CreateParameter("createdatea", DataTypeEnum.adBoolean, ParameterDirectionEnum.adParamInput, 1, Filter.InActive))
+                        Cmd.Parameters.Append(Cmd.CreateParameter("Inactive", DataTypeEnum.adBoolean, ParameterDirectionEnum.adParamInput, 1, Filter.InActive))
                     End If
                     If Filter.Active Then
                         If strSQL <> "" Then strSQL = strSQL & " and "
                         strSQL = strSQL & "Inactive = ?"
-                        Cmd.Parameters.Append(Cmd.CreateParameter("createdatea", DataTypeEnum.adBoolean, ParameterDirectionEnum.adParamInput, 1, Not Filter.Active))
+                        Cmd.Parameters.Append(Cmd.CreateParameter("Inactive", DataTypeEnum.adBoolean, ParameterDirectionEnum.adParamInput, 1, Not Filter.Active))
                     End If
 
                     If Filter.AfterDate <> "" Then
@@ -317,8 +314,7 @@ Public Class Folders
                 End If
                 If strSQL <> "" Then strSQL = " where " & strSQL
 
-                SqlString = "select * from folder " & strSQL
-                Cmd.CommandText = SqlString
+                Cmd.CommandText = "select * from folder " & strSQL
                 Select Case SortBy
                     Case FolderSortBy.Name
                         Cmd.CommandText = Cmd.CommandText & " order by Descript"

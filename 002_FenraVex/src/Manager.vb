@@ -81,15 +81,14 @@ Public Class Manager
             With Me
                 If mvarLocation.Length = 0 Then Exit Property
                 If mvarLocation.Substring(mvarLocation.Length - 1) <> "\" Then mvarLocation &= "\"
-                Dim pth As String
+                Dim path As String
                 ' A settings.ini in the site folder takes precedence over the shared one under the
                 ' PUBLIC folder.
                 If File.Exists(mvarLocation + "\settings.ini") Then
-                    pth = mvarLocation + "\settings.ini"
+                    path = mvarLocation + "\settings.ini"
                 Else
-                    pth = Environment.GetEnvironmentVariable("public") + "\second opinion\settings.ini"
+                    path = Environment.GetEnvironmentVariable("public") + "\second opinion\settings.ini"
                 End If
-                Dim path As String = pth
                 If File.Exists(path) Then
                     SystemUtility.DocumentPath = GetIniSetting("Locations", "DocumentPath", path, mvarLocation + "documets")
                     SystemUtility.DocumentPath = SystemUtility.DocumentPath.Trim

@@ -24,7 +24,7 @@ Public Class SOUsers
 #Region "PROPERTIES"
     Public ReadOnly Property Count() As Integer
         Get
-            Count = CType(mvar_Col.Count, Integer)
+            Count = mvar_Col.Count
         End Get
     End Property
 
@@ -37,7 +37,6 @@ Public Class SOUsers
         Dim rstUsers As Recordset
         Dim Crip As New Criptor.Crip
         Dim User As SOUser
-        Dim Key As String
         Dim Login As String
         mvar_Col.Clear()
         cmnd.ActiveConnection = CType(Application.DB_Connection, Connection)

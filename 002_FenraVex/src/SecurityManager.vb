@@ -25,13 +25,8 @@ Public Class SecurityManager
     End Property
 
 
-    Public Overloads Function FixDecryptedPassword(ByVal pwd As String) As String
-        Dim parts() As String
-        Dim pwdout As String
-        pwdout = ""
-        parts = pwd.Split(New [Char]() {" "c})
-        pwdout = parts(0)
-        Return pwdout
+    Public Function FixDecryptedPassword(ByVal pwd As String) As String
+        Return pwd.Split(New [Char]() {" "c})(0)
     End Function
 
     Public Enum LoginStatus
@@ -53,7 +48,7 @@ Public Class SecurityManager
             Password = Password.Trim
 
 
-            Dim Security, Password_Dec, Password_Out, Login_Dec As String
+            Dim Security As String
             If Not mvarUser Is Nothing Then
                 mvarUser.LogOut()
                 mvarUser = Nothing
@@ -293,14 +288,14 @@ Public Class SecurityManager
 
     Public Function CreateWebUser(ByVal email As String, ByVal UID As String, ByVal PWD As String, Optional ByVal expireIndays As Integer = 1) As Boolean
         Dim Security As String
-        Dim LoginId As String
+        Dim Enc_login As String
         Dim cmdUsers As New Command
         Dim Password As String
         If Not SetWebGroup() Then Return False
 
         Try
 
-            Dim Dec_pwd As String
+            Dim Enc_pwd As String
             Dim Crip As Criptor.Crip
 
             Crip = New Criptor.Crip
@@ -317,16 +312,16 @@ Public Class SecurityManager
             Crip.SetKeyPair(Crip.String2Bytes("Good Morning"), Crip.String2Bytes(Key.Substring(12)))
 
             Password = UID + Space(20)
-            LoginId = Trim(Crip.Bytes2String(Crip.TransformBuffer(Crip.String2Bytes(Password), 15)))
+            Enc_login = Trim(Crip.Bytes2String(Crip.TransformBuffer(Crip.String2Bytes(Password), 15)))
 
             Crip.Reset()
             Crip.SetKeyPair(Crip.String2Bytes("Open Sesames"), Crip.String2Bytes(Key.Substring(12)))
             Password = PWD + Space(20)
-            Dec_pwd = Trim(Crip.Bytes2String(Crip.TransformBuffer(Crip.String2Bytes(Password), 10)))
+            Enc_pwd = Trim(Crip.Bytes2String(Crip.TransformBuffer(Crip.String2Bytes(Password), 10)))
             Dim expire As Date
             Crip.Reset()
             Crip.SetKeyPair(Crip.String2Bytes("PLACEHOLDER1"), Crip.String2Bytes(Key.Substring(12)))
-            If expireIndays = "0" Then
+            If expireIndays = 0 Then
                 expire = Date.Now
                 expire = expire.AddYears(100)
                 Password = expire.ToString("yyyyMMdd") & vbLf & _
@@ -363,8 +358,8 @@ Public Class SecurityManager
             cmdUsers.Parameters.Append(cmdUsers.CreateParameter("voice_ext", DataTypeEnum.adChar, ParameterDirectionEnum.adParamInput, 6, ""))
             cmdUsers.Parameters.Append(cmdUsers.CreateParameter("fax_area", DataTypeEnum.adChar, ParameterDirectionEnum.adParamInput, 5, ""))
             cmdUsers.Parameters.Append(cmdUsers.CreateParameter("fax_num", DataTypeEnum.adChar, ParameterDirectionEnum.adParamInput, 10, ""))
-            cmdUsers.Parameters.Append(cmdUsers.CreateParameter("password", DataTypeEnum.adChar, ParameterDirectionEnum.adParamInput, 10, Dec_pwd))
-            cmdUsers.Parameters.Append(cmdUsers.CreateParameter("login", DataTypeEnum.adChar, ParameterDirectionEnum.adParamInput, 15, LoginId))
+            cmdUsers.Parameters.Append(cmdUsers.CreateParameter("password", DataTypeEnum.adChar, ParameterDirectionEnum.adParamInput, 10, Enc_pwd))
+            cmdUsers.Parameters.Append(cmdUsers.CreateParameter("login", DataTypeEnum.adChar, ParameterDirectionEnum.adParamInput, 15, Enc_login))
             cmdUsers.Parameters.Append(cmdUsers.CreateParameter("email", DataTypeEnum.adChar, ParameterDirectionEnum.adParamInput, 50, email))
             cmdUsers.Parameters.Append(cmdUsers.CreateParameter("ste_id", DataTypeEnum.adChar, ParameterDirectionEnum.adParamInput, 8, Application.SystemUtility.SiteId))
             cmdUsers.Parameters.Append(cmdUsers.CreateParameter("ste_nm", DataTypeEnum.adChar, ParameterDirectionEnum.adParamInput, 35, Application.SystemUtility.SiteName))
